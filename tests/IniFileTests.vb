@@ -8,15 +8,15 @@ Public Class IniFileTests
         Return folder
     End Function
 
-    Private Shared Function WriteSample() As String
-        Dim iniPath As String = Path.Combine(NewFolder(), "sample.ini")
-        File.WriteAllText(iniPath, Sample)
+    Private Shared Function WriteIni(ByVal text As String) As String
+        Dim iniPath As String = Path.Combine(NewFolder(), "test.ini")
+        File.WriteAllText(iniPath, text)
         Return iniPath
     End Function
 
     <Fact>
     Public Sub OpenByPathLoadsSectionsKeysAndComments()
-        Dim ini As New IniFile(WriteSample())
+        Dim ini As New IniFile(WriteIni(Sample))
         Assert.Equal(2, ini.Sections.Count)
         Assert.Equal("1", ini.Config("Main", "a"))
         Assert.Equal("3", ini.Config("Other", "c"))
@@ -32,7 +32,7 @@ Public Class IniFileTests
 
     <Fact>
     Public Sub ReadIgnoresCaseAndGivesEmptyForMissing()
-        Dim ini As New IniFile(WriteSample())
+        Dim ini As New IniFile(WriteIni(Sample))
         Assert.Equal("1", ini.Config("MAIN", "A"))
         Assert.Equal("3", ini("other", "C"))
         Assert.Equal("", ini.Config("Nowhere", "a"))
@@ -41,7 +41,7 @@ Public Class IniFileTests
 
     <Fact>
     Public Sub WriteChangesAndAddsAndStoresAtOnce()
-        Dim iniPath As String = WriteSample()
+        Dim iniPath As String = WriteIni(Sample)
         Dim ini As New IniFile(iniPath)
         ini.Config("main", "A") = "2"
         ini.Config("New", "Key") = "v"
@@ -56,7 +56,7 @@ Public Class IniFileTests
 
     <Fact>
     Public Sub SaveRewritesWhatWasLoaded()
-        Dim iniPath As String = WriteSample()
+        Dim iniPath As String = WriteIni(Sample)
         Dim ini As New IniFile(iniPath)
         File.WriteAllText(iniPath, "[Gone]" & vbCrLf & "x=1" & vbCrLf)
         ini.Save()
@@ -70,7 +70,7 @@ Public Class IniFileTests
 
     <Fact>
     Public Sub ListsSectionsItemsAndText()
-        Dim ini As New IniFile(WriteSample())
+        Dim ini As New IniFile(WriteIni(Sample))
         Assert.Equal({"Main", "Other"}, ini.Sections.Select(Function(s) s.Name))
         Dim main As IniFile.iniSection = ini.Sections.First()
         Assert.Equal({"a", "b"}, main.Items.Values.Select(Function(i) i.Name))
@@ -82,8 +82,7 @@ Public Class IniFileTests
 
     <Fact>
     Public Sub KeyEndsAtFirstEqualsAndCommentsGoToTheNextEntry()
-        Dim iniPath As String = Path.Combine(NewFolder(), "rules.ini")
-        File.WriteAllText(iniPath, "[s]" & vbCrLf & "'one" & vbCrLf & vbCrLf & "'two" & vbCrLf & "k=a=b" & vbCrLf)
+        Dim iniPath As String = WriteIni("[s]" & vbCrLf & "'one" & vbCrLf & vbCrLf & "'two" & vbCrLf & "k=a=b" & vbCrLf)
         Dim section As IniFile.iniSection = New IniFile(iniPath).Sections.Single()
         Dim item As IniFile.iniItem = section.Items.Values.Single()
         Assert.Equal("k", item.Name)
@@ -94,8 +93,7 @@ Public Class IniFileTests
 
     <Fact>
     Public Sub RepeatedSectionInAnyCaseThrows()
-        Dim iniPath As String = Path.Combine(NewFolder(), "twice.ini")
-        File.WriteAllText(iniPath, "[Main]" & vbCrLf & "a=1" & vbCrLf & "[MAIN]" & vbCrLf & "b=2" & vbCrLf)
+        Dim iniPath As String = WriteIni("[Main]" & vbCrLf & "a=1" & vbCrLf & "[MAIN]" & vbCrLf & "b=2" & vbCrLf)
         Assert.Throws(Of ArgumentException)(Function() New IniFile(iniPath))
     End Sub
 
@@ -109,13 +107,14 @@ Public Class IniFileTests
         Next
         Dim chosen As String = Path.Combine(folder, "chosen.ini")
         Dim own As String = Path.Combine(folder, "IniExample.ini")
+        Dim appIni As String = Path.Combine(folder, "Application.ini")
 
-        File.WriteAllText(Path.Combine(folder, "Application.ini"), "[CONFIG]" & vbCrLf & "AppIni=" & chosen & vbCrLf)
+        File.WriteAllText(appIni, "[CONFIG]" & vbCrLf & "AppIni=" & chosen & vbCrLf)
         RunExample(folder, "s k v")
         Assert.Equal("v", New IniFile(chosen).Config("s", "k"))
         Assert.False(File.Exists(own))
 
-        File.WriteAllText(Path.Combine(folder, "Application.ini"), "[CONFIG]" & vbCrLf & "AppIni=" & vbCrLf)
+        File.WriteAllText(appIni, "[CONFIG]" & vbCrLf & "AppIni=" & vbCrLf)
         RunExample(folder, "s k w")
         Assert.Equal("w", New IniFile(own).Config("s", "k"))
     End Sub
