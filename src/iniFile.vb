@@ -112,44 +112,49 @@ Public Class IniFile
     Private Sub LoadFromFile()
         reset()
         If System.IO.File.Exists(mIniFile) Then
-            Dim reader As System.IO.TextReader
-            reader = New System.IO.StreamReader(mIniFile)
+            Using reader As System.IO.TextReader = New System.IO.StreamReader(mIniFile)
 
-            '   Read one line.
-            Dim line As String = reader.ReadLine()
-            Dim PreviewRemark As String = ""
-            While Not line Is Nothing
-                line = line.Trim()
-                If line.Length > 0 Then
-                    ' Lines starting with an apostrophe pile up and become the Remark of the
-                    ' next section or key. Blank lines are dropped.
-                    If line.StartsWith("'") Then
-                        '   记忆**
-                        PreviewRemark &= line & vbCrLf
-                    ElseIf line.StartsWith("[") Then
-                        '   开始一段，全部，配置，等
-                        CurSection = New iniSection(line.Substring(1, line.Length - 2))
-                        CurSection.Remark = PreviewRemark
-                        PreviewRemark = ""
-                        ' Names are stored upper-cased so lookups ignore case. A section
-                        ' repeated in the file, in any case, makes Add throw.
-                        SectionList.Add(CurSection.Name.ToUpper, CurSection)
-                    ElseIf line.IndexOf("=") > 0 Then
-                        ' The key ends at the first '=', so "a=b=c" gives key "a" and value
-                        ' "b=c". Spaces around '=' stay in the key and value.
-                        CurItem = New iniItem(line.Substring(0, line.IndexOf("=")))
-                        CurItem.Remark = PreviewRemark
-                        PreviewRemark = ""
-                        CurItem.Value = line.Substring(line.IndexOf("=") + 1)
-                        ' A key belongs to the most recent section above it. A key repeated
-                        ' within one section makes Add throw.
-                        CurSection.Itemlist.Add(CurItem.Name.ToUpper, CurItem)
+                '   Read one line.
+                Dim line As String = reader.ReadLine()
+                Dim PreviewRemark As String = ""
+                While Not line Is Nothing
+                    line = line.Trim()
+                    If line.Length > 0 Then
+                        ' Lines starting with an apostrophe pile up and become the Remark of the
+                        ' next section or key. Blank lines are dropped.
+                        If line.StartsWith("'") Then
+                            '   记忆**
+                            PreviewRemark &= line & vbCrLf
+                        ElseIf line.StartsWith("[") Then
+                            '   开始一段，全部，配置，等
+                            CurSection = New iniSection(line.Substring(1, line.Length - 2))
+                            CurSection.Remark = PreviewRemark
+                            PreviewRemark = ""
+                            ' Names are stored upper-cased so lookups ignore case. A section
+                            ' repeated in the file, in any case, makes Add throw.
+                            SectionList.Add(CurSection.Name.ToUpper, CurSection)
+                        ElseIf line.IndexOf("=") > 0 Then
+                            ' The key ends at the first '=', so "a=b=c" gives key "a" and value
+                            ' "b=c". Spaces around '=' stay in the key and value.
+                            CurItem = New iniItem(line.Substring(0, line.IndexOf("=")))
+                            CurItem.Remark = PreviewRemark
+                            PreviewRemark = ""
+                            CurItem.Value = line.Substring(line.IndexOf("=") + 1)
+                            ' A key belongs to the most recent section above it, and a key above
+                            ' every header to a section with an empty name. A key repeated
+                            ' within one section makes Add throw.
+                            If CurSection Is Nothing Then
+                                CurSection = New iniSection("")
+                                SectionList.Add("", CurSection)
+                            End If
+                            CurSection.Itemlist.Add(CurItem.Name.ToUpper, CurItem)
+                        End If
                     End If
-                End If
-                '   Read the next line.
-                line = reader.ReadLine()
-            End While
-            reader.Close()
+                    '   Read the next line.
+                    line = reader.ReadLine()
+                End While
+                reader.Close()
+            End Using
         End If
 
     End Sub

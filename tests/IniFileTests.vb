@@ -22,6 +22,12 @@ Public Class IniFileTests
         Assert.Equal("3", ini.Config("Other", "c"))
         Assert.Equal("'top" & vbCrLf, ini.Sections.First().Remark)
 
+        Dim keyFirst As String = WriteIni("top=0" & vbCrLf & Sample)
+        Dim early As New IniFile(keyFirst)
+        early.Save()
+        Assert.Equal("0", New IniFile(keyFirst).Config("", "top"))
+        Assert.Equal("1", early.Config("Main", "a"))
+
         Dim missing As String = Path.Combine(NewFolder(), "new.ini")
         Dim empty As New IniFile(missing)
         Assert.Empty(empty.Sections)
